@@ -389,6 +389,21 @@ partial class ButtonHarness
     }
 
     //-------------------------------------------------------------
+    /// <summary>
+    /// Moves each key's current bit onto its previous bit and reads the key's current state
+    /// </summary>
+    private void Update()
+    {
+        for (Int32 i = 0; i < kNumKeys; i++)
+        {
+            byte current = (byte)((m_keyStates[i] & kCurrentMask) << kCurToPrevLeftShift);
+            m_keyStates[i] = (byte)((m_keyStates[i] & kClearMask) | current);
+            // the high bit of GetAsyncKeyState is set while the key is down
+            if ((GetAsyncKeyState(i) & 0x8000) != 0)
+                m_keyStates[i] |= kCurrentMask;
+        }
+    }
+    //-------------------------------------------------------------
     //
     // Query Methods
     // use these to get information about key states. Primarily
