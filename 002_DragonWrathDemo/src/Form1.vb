@@ -12,7 +12,9 @@ Imports System.Data
 Public Class Form1
 
     Public Shared Sub Main()
-        Application.Run(New Form1)
+        Dim frm As New Form1
+        frm.Show()
+        frm.B.ActivateButtonHarness()
     End Sub
 
     Public Sub New()
@@ -119,7 +121,6 @@ Public Class Form1
         Format_Menu_Main()
         AddHandler B.B_Press, AddressOf HWButton_Press
         AddHandler B.B_Release, AddressOf HWButton_Release
-        B.ActivateButtonHarness()
     End Sub
 
     Private Sub Create_Game_Window()

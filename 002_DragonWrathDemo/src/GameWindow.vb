@@ -380,7 +380,6 @@ Public Class GameWindow
 
         '== Blit entire scene to form
         m_gFrontBuffer.DrawImage(m_bmDoubleBuffer, 0, 0)
-        m_gDoubleBuffer.Dispose()
 
         ' Remove the Image dragon sprite
         If Dragon.IsActive = True Then
