@@ -5,6 +5,7 @@ Public Class MemoryStatus
     ''' Field order and sizes follow the native structure. Eight Int32 fields make dwLength 32, and
     ''' it must be set before the call.
     ''' </summary>
+    <StructLayout(LayoutKind.Sequential)> _
     Public Class MEMORYSTATUS
         Public dwLength As Int32 'sizeof(MEMORYSTATUS)
         Public dwMemoryLoad As Int32 'percent of memory currently in use
