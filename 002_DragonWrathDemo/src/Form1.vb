@@ -299,6 +299,12 @@ Public Class Form1
                     MenuCurrentItem = intSprite
                 End If
             Case "mnuMainHighScore"
+                If intSprite = MenuCurrentItem Then
+                    Run_Menu_Item(sprSprite.Name)
+                Else
+                    HighLight_Menu(intSprite)
+                    MenuCurrentItem = intSprite
+                End If
             Case "mnuMainOptions"
                 If intSprite = MenuCurrentItem Then
                     Run_Menu_Item(sprSprite.Name)
@@ -488,7 +494,32 @@ Public Class Form1
     End Sub
 
     Private Sub Format_Menu_HighScore()
-        Beep()
+        Dim mySmallFont As New Font("Times New Roman", 11, FontStyle.Bold)
+        Dim myBackGroundPen As New SolidBrush(Color.DarkBlue)
+        Dim bcancel As Bitmap
+        Dim bExit As New Bitmap(System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("Dragon_Wrath_Demo.Exit.png"))
+        MenuName = "HighScore"
+        GameMenu.RemoveAllSprites()              'Remove Old sprites from the Form completely
+
+        Dim objSprite As New Sprite
+        objSprite.X = 214
+        objSprite.Y = 0
+        objSprite.Name = "Exit"
+        objSprite.Load(bExit, 0, 0, 1, 26, 26, 1)
+        GameMenu.AddSprite(objSprite)
+        'Print out text in room
+        GameMenu.Write_Text("High Score: " & CStr(mlng_HighScore), mySmallFont, myBackGroundPen, 60, 110)
+        GameMenu.Write_Text("Highest Level: " & CStr(mint_HighestLevel), mySmallFont, myBackGroundPen, 60, 145)
+        objSprite = New Sprite
+
+        bcancel = New Bitmap(System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("Dragon_Wrath_Demo.CancelButton.png"))
+
+        objSprite.X = 50
+        objSprite.Y = 285
+        objSprite.Name = "mnuCancel"
+        objSprite.Load(bcancel, 0, 0, 1, 64, 20, 1)
+        GameMenu.AddSprite(objSprite)
+        HWButtonCommand = "mnuCancel"
     End Sub
 
     Private Sub Format_Menu_About()
@@ -928,6 +959,14 @@ Public Class Form1
     ''' </summary>
     Private Sub GameOver() Handles gw.EndLevel
         gw.TimerStopTimer()
+        If GameScore > mlng_HighScore Then
+            mlng_HighScore = GameScore
+            Write_HighScore()
+        End If
+        If mintCurLevel > mint_HighestLevel Then
+            mint_HighestLevel = mintCurLevel
+            Write_HighLevel()
+        End If
         PnlGameOver.Visible = True
     End Sub
     Private Sub gw_MapTick(ByVal CurrentEnemyCount As Int16, ByVal MapPosition As Int16) Handles gw.MapTick
