@@ -78,13 +78,14 @@ unsigned Sound_maxChannelSFX(Sound *s) { return s->open ? s->max_sfx : 0; }
 
 unsigned Sound_playingChannelMod(Sound *s)
 {
-    if (!s->mod) return 0;
+    if (!s->mod || s->mod_paused) return 0;
     return s->mod->channels < s->max_mod ? s->mod->channels : s->max_mod;
 }
 
 unsigned Sound_playingChannelSFX(Sound *s)
 {
     unsigned i, n = 0;
+    if (s->sfx_paused) return 0;
     expire(s);
     for (i = 0; i < s->max_sfx; i++)
         if (s->sfx[i].fx) n++;
