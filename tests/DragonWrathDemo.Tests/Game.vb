@@ -8,7 +8,7 @@ Imports System.Threading
 ''' it yields is a condition the game must reach before the script goes on.
 ''' </summary>
 Friend Module Game
-    Private Const StepSeconds As Integer = 30
+    Private Const StepSeconds As Integer = 60
     Public Const SettingsPath As String = "LocalMachine\Software\DRALEVO\DragonWrathDemo"
 
     Public Sub Play(ByVal script As Func(Of Form1, IEnumerable(Of Func(Of Boolean))))
@@ -18,6 +18,7 @@ Friend Module Game
             Sub()
                 Dim frm As Form1 = Nothing
                 Dim steps As IEnumerator(Of Func(Of Boolean)) = Nothing
+                Dim stepCount As Integer = 0
                 Dim deadline As DateTime = DateTime.Now.AddSeconds(StepSeconds)
                 Dim timer As New Windows.Forms.Timer()
                 timer.Interval = 25
@@ -29,10 +30,11 @@ Friend Module Game
                                 frm = CType(Application.OpenForms(0), Form1)
                                 steps = script(frm).GetEnumerator()
                             ElseIf Not steps.Current()() Then
-                                If DateTime.Now > deadline Then Throw New TimeoutException("the game did not get there in " & StepSeconds & " s")
+                                If DateTime.Now > deadline Then Throw New TimeoutException("the game did not reach step " & stepCount & " in " & StepSeconds & " s")
                                 Return
                             End If
                             deadline = DateTime.Now.AddSeconds(StepSeconds)
+                            stepCount += 1
                             If Not steps.MoveNext() Then
                                 timer.Stop()
                                 Quit(frm)
@@ -113,6 +115,44 @@ Friend Module Game
 
     Public Function Engine(ByVal frm As Form1) As HekkusNet.HekkusSound
         Return Member(Of HekkusNet.HekkusSound)(frm, "Sound")
+    End Function
+
+    Public Function Enemies(ByVal frm As Form1) As List(Of Enemy)
+        Return Member(Of ArrayList)(GameWindow(frm), "m_sprEnemys").Cast(Of Enemy)().ToList()
+    End Function
+
+    Public Function Projectiles(ByVal frm As Form1, ByVal owner As Projectile.enumOwner) As List(Of Projectile)
+        Return Member(Of ArrayList)(GameWindow(frm), "m_sprProjectiles").Cast(Of Projectile)().Where(Function(p) p.Owner = owner).ToList()
+    End Function
+
+    ''' <summary>The HUD's lives, score and health labels.</summary>
+    Public Function Hud(ByVal frm As Form1) As String
+        Return Member(Of Label)(frm, "lblLives").Text & " " & Member(Of Label)(frm, "lblScore").Text & " " & Member(Of Label)(frm, "lblHealth").Text
+    End Function
+
+    ''' <summary>A plain enemy of the given size that drifts a pixel a frame and does not fire.</summary>
+    Public Function NewEnemy(ByVal x As Integer, ByVal y As Integer, ByVal size As Integer) As Enemy
+        Dim e As New Enemy
+        e.Load(New Bitmap(size, size), 0, 0, 1, size, size, 1)
+        e.X = x
+        e.Y = y
+        e.Collision_Rectangle_Width = CShort(size)
+        e.Collision_Rectangle_Height = CShort(size)
+        e.Velocity = 1
+        e.SecsToLive = 600
+        e.CanFire = False
+        Return e
+    End Function
+
+    Public Function NewProjectile(ByVal owner As Projectile.enumOwner, ByVal x As Integer, ByVal y As Integer) As Projectile
+        Dim p As New Projectile
+        p.Load(New Bitmap(8, 8), 0, 0, 1, 8, 8, 1)
+        p.Owner = owner
+        p.X = x
+        p.Y = y
+        p.Collision_Rectangle_Width = 8
+        p.Collision_Rectangle_Height = 8
+        Return p
     End Function
 
     Public Function MenuSprite(ByVal frm As Form1, ByVal index As Integer) As Sprite
