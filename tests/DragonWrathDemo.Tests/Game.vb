@@ -155,6 +155,29 @@ Friend Module Game
         Return p
     End Function
 
+    ''' <summary>
+    ''' Whether the menu shows the text: every pixel where the text, drawn on the menu's own
+    ''' background, differs from that background is the same on the menu's screen.
+    ''' </summary>
+    Public Function Shows(ByVal frm As Form1, ByVal text As String, ByVal font As Font, ByVal brush As Brush, ByVal x As Integer, ByVal y As Integer) As Boolean
+        Dim background As Bitmap = Member(Of Bitmap)(GameMenu(frm), "m_bmBackground")
+        Dim screen As Bitmap = Member(Of Bitmap)(GameMenu(frm), "m_bmDoubleBuffer")
+        Dim expected As New Bitmap(background)
+        Using g As Graphics = Graphics.FromImage(expected)
+            g.DrawString(text, font, brush, x, y)
+        End Using
+        Dim glyphs As Integer = 0
+        For px As Integer = 0 To expected.Width - 1
+            For py As Integer = 0 To expected.Height - 1
+                If expected.GetPixel(px, py) <> background.GetPixel(px, py) Then
+                    glyphs += 1
+                    If screen.GetPixel(px, py) <> expected.GetPixel(px, py) Then Return False
+                End If
+            Next
+        Next
+        Return glyphs > 0
+    End Function
+
     Public Function MenuSprite(ByVal frm As Form1, ByVal index As Integer) As Sprite
         Return CType(GameMenu(frm).Sprites(index), Sprite)
     End Function

@@ -54,7 +54,7 @@ public class HekkusNetTests
         HekkusSoundFX effect = new HekkusSoundFX();
         HekkusSoundFX missing = new HekkusSoundFX();
         sound.Open(22050, true);
-        Assert.True(effect.LoadFile("beep.wav"));
+        Assert.True(effect.LoadFile("EnemyHit.wav"));
         Assert.False(missing.LoadFile("missing.wav"));
         Assert.False(new HekkusModule().LoadFile("beep.wav"));
 
