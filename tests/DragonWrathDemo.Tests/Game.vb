@@ -9,6 +9,7 @@ Imports System.Threading
 ''' </summary>
 Friend Module Game
     Private Const StepSeconds As Integer = 60
+    Private ReadOnly Pressing As New List(Of Process)
     Public Const SettingsPath As String = "LocalMachine\Software\DRALEVO\DragonWrathDemo"
 
     Public Sub Play(ByVal script As Func(Of Form1, IEnumerable(Of Func(Of Boolean))))
@@ -19,6 +20,7 @@ Friend Module Game
                 Dim frm As Form1 = Nothing
                 Dim steps As IEnumerator(Of Func(Of Boolean)) = Nothing
                 Dim stepCount As Integer = 0
+                Dim finished As Boolean = False
                 Dim deadline As DateTime = DateTime.Now.AddSeconds(StepSeconds)
                 Dim timer As New Windows.Forms.Timer()
                 timer.Interval = 25
@@ -36,6 +38,7 @@ Friend Module Game
                             deadline = DateTime.Now.AddSeconds(StepSeconds)
                             stepCount += 1
                             If Not steps.MoveNext() Then
+                                finished = True
                                 timer.Stop()
                                 Quit(frm)
                             End If
@@ -46,11 +49,20 @@ Friend Module Game
                         End Try
                     End Sub
                 timer.Start()
-                Form1.Main()
+                Try
+                    Form1.Main()
+                    If failure Is Nothing AndAlso Not finished Then failure = New Exception("the game ended before the script")
+                Catch ex As Exception
+                    If failure Is Nothing Then failure = ex
+                End Try
                 timer.Dispose()
             End Sub)
         runner.Start()
         runner.Join()
+        For Each keys As Process In Pressing   ' no key is left held for the next test
+            keys.WaitForExit()
+        Next
+        Pressing.Clear()
         If failure IsNot Nothing Then Throw New Exception("game script failed: " & failure.Message, failure)
     End Sub
 
@@ -97,6 +109,7 @@ Friend Module Game
 
     Private Function Xdotool(ByVal args As String) As Func(Of Boolean)
         Dim p As Process = Process.Start("xdotool", args)
+        Pressing.Add(p)
         Return Function() p.HasExited
     End Function
 
