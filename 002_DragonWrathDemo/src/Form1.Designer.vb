@@ -83,7 +83,7 @@ Partial Public Class Form1
         Me.lblLives.Font = New System.Drawing.Font("Tahoma", 9.75!, System.Drawing.FontStyle.Bold)
         Me.lblLives.ForeColor = System.Drawing.Color.Maroon
         Me.lblLives.Location = New System.Drawing.Point(45, 12)
-        Me.lblLives.Size = New System.Drawing.Size(27, 16)
+        Me.lblLives.Size = New System.Drawing.Size(27, 17)
         Me.lblLives.Text = "x3"
         '
         'lblHealth
@@ -100,7 +100,7 @@ Partial Public Class Form1
         Me.lblScore.Font = New System.Drawing.Font("Tahoma", 11.25!, System.Drawing.FontStyle.Bold)
         Me.lblScore.ForeColor = System.Drawing.Color.Firebrick
         Me.lblScore.Location = New System.Drawing.Point(72, 12)
-        Me.lblScore.Size = New System.Drawing.Size(80, 16)
+        Me.lblScore.Size = New System.Drawing.Size(80, 19)
         Me.lblScore.Text = "0"
         Me.lblScore.TextAlign = System.Drawing.ContentAlignment.TopCenter
         '
@@ -111,6 +111,7 @@ Partial Public Class Form1
         '
         'SliderSfx
         '
+        Me.SliderSfx.AutoSize = False
         Me.SliderSfx.LargeChange = 10
         Me.SliderSfx.Location = New System.Drawing.Point(74, 172)
         Me.SliderSfx.Maximum = 64
@@ -122,6 +123,7 @@ Partial Public Class Form1
         '
         'SliderMusic
         '
+        Me.SliderMusic.AutoSize = False
         Me.SliderMusic.LargeChange = 10
         Me.SliderMusic.Location = New System.Drawing.Point(74, 224)
         Me.SliderMusic.Maximum = 64

@@ -23,6 +23,7 @@ Public Class ScreenTests
                       Dim sfx As TrackBar = Member(Of TrackBar)(frm, "SliderSfx")
                       Assert.True(sfx.Visible AndAlso Member(Of TrackBar)(frm, "SliderMusic").Visible AndAlso Member(Of CheckBox)(frm, "chkMusic").Visible)
                       Assert.Equal(20, sfx.Value)
+                      Assert.True(sfx.Bottom <= 204, "the SFX slider covers the Music Volume caption")
 
                       sfx.Value = 30                                        ' as a drag of the slider leaves it
                       Assert.Equal(30, Engine(frm).VolumeSFX)
