@@ -51,6 +51,7 @@ Friend Module Game
                 timer.Start()
                 Try
                     Form1.Main()
+                    Application.DoEvents()   ' sends the closed window's destruction to the display
                     If failure Is Nothing AndAlso Not finished Then failure = New Exception("the game ended before the script")
                 Catch ex As Exception
                     If failure Is Nothing Then failure = ex

@@ -96,8 +96,15 @@ Public Class ScreenTests
         Dim start As New ProcessStartInfo("mono", "DragonWrathDemo.exe")
         start.UseShellExecute = False
         start.WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory
+        Dim others As String() = Windows()
         Using game As Process = Process.Start(start)
-            Process.Start("xdotool", "search --sync --onlyvisible --name ^Form1$ mousemove --window %1 0 0").WaitForExit()
+            Dim window As String = Nothing
+            For tries As Integer = 1 To 200
+                window = Windows().Except(others).FirstOrDefault()
+                If window IsNot Nothing OrElse game.HasExited Then Exit For
+                Thread.Sleep(100)
+            Next
+            Process.Start("xdotool", "mousemove --window " & window & " 0 0").WaitForExit()
             Thread.Sleep(1500)
             Process.Start("xdotool", xdotool).WaitForExit()
             If Not game.WaitForExit(20000) Then
@@ -105,6 +112,18 @@ Public Class ScreenTests
                 Return -1
             End If
             Return game.ExitCode
+        End Using
+    End Function
+
+    ''' <summary>The game windows on the display, so that a new one is told from those already there.</summary>
+    Private Shared Function Windows() As String()
+        Dim search As New ProcessStartInfo("xdotool", "search --onlyvisible --name ^Form1$")
+        search.UseShellExecute = False
+        search.RedirectStandardOutput = True
+        Using xdotool As Process = Process.Start(search)
+            Dim found As String = xdotool.StandardOutput.ReadToEnd()
+            xdotool.WaitForExit()
+            Return found.Split({ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
         End Using
     End Function
 
