@@ -19,8 +19,9 @@ Public Class GameTests
                       Next
                       Assert.True(Member(Of Panel)(frm, "pnlHud").Visible)
                       Assert.Equal("x3 0 100%", Hud(frm))
-                      For Each label As String In {"lblLives", "lblScore", "lblHealth"}   ' Mono leaves out a line the label can't hold
-                          Assert.True(Member(Of Label)(frm, label).Height > Member(Of Label)(frm, label).Font.Height, label & " is lower than its font's line")
+                      For Each name As String In {"lblLives", "lblScore", "lblHealth"}   ' Mono leaves out a line the label can't hold
+                          Dim label As Label = Member(Of Label)(frm, name)
+                          Assert.True(label.Height > label.Font.Height, name & " is lower than its font's line")
                       Next
                       Assert.Equal(2, Engine(frm).GetPlayingChannelMod())   ' L1.mod's 4 channels, capped by the engine's 2
                       Dim startY As Integer = CurY(frm)
