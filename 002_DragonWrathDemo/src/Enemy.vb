@@ -78,9 +78,9 @@ Public Class Enemy : Inherits Sprite
             m_XSpd = m_iVelocity * Math.Cos(dblRadians)
             m_YSpd = m_iVelocity * Math.Sin(dblRadians)
             ' SecsToLive stored milliseconds here, so this turns the lifetime into an absolute
-            ' TickCount deadline. For example, 5 seconds at tick 120000 gives 125000. From here on
-            ' SecsToLive reads back the deadline in seconds, not the lifetime.
-            m_intOnScreenCounter += Environment.TickCount
+            ' TickCount deadline. For example, 5 seconds at tick 120000 gives 125000. A lifetime of
+            ' 0 means no time limit and stays 0.
+            If m_intOnScreenCounter <> 0 Then m_intOnScreenCounter += Environment.TickCount
 
         Else '--- active enemy
 
@@ -247,8 +247,10 @@ Public Class Enemy : Inherits Sprite
 
     Property SecsToLive() As Int16
         Get
-            ' Integer division drops partial seconds.
-            Return m_intOnScreenCounter \ 1000
+            ' Integer division drops partial seconds. Once the lifetime is a deadline, this gives
+            ' the seconds left before it.
+            If m_BolPositionEnemy OrElse m_intOnScreenCounter = 0 Then Return m_intOnScreenCounter \ 1000
+            Return (m_intOnScreenCounter - Environment.TickCount) \ 1000
         End Get
         Set(ByVal Value As Int16)
             ' Int16 times an Integer literal gives an Integer, so 32767 seconds still fits.

@@ -374,6 +374,7 @@ Public Class Form1
         gx.DrawString(text, mySmallFont, myBlackPen, 1, 1)
         gx.DrawString(text, myLargeFont, myCornerPen, 0, 29)
         gx.DrawString(text, myLargeFont, myBackGroundPen, 1, 30)
+        gx.Dispose()
         objSprite.X = 70
         objSprite.Y = 75
         objSprite.Name = "mnuMainNew"
@@ -391,6 +392,7 @@ Public Class Form1
         gx.DrawString(text, mySmallFont, myBlackPen, 1, 1)
         gx.DrawString(text, myLargeFont, myCornerPen, 0, 29)
         gx.DrawString(text, myLargeFont, myBackGroundPen, 1, 30)
+        gx.Dispose()
         objSprite.X = 70
         objSprite.Y = 110
         objSprite.Name = "mnuMainHighScore"
@@ -406,6 +408,7 @@ Public Class Form1
         gx.DrawString(text, mySmallFont, myBlackPen, 1, 1)
         gx.DrawString(text, myLargeFont, myCornerPen, 0, 29)
         gx.DrawString(text, myLargeFont, myBackGroundPen, 1, 30)
+        gx.Dispose()
         objSprite.X = 70
         objSprite.Y = 145
         objSprite.Name = "mnuMainOptions"
@@ -421,6 +424,7 @@ Public Class Form1
         gx.DrawString(text, mySmallFont, myBlackPen, 1, 1)
         gx.DrawString(text, myLargeFont, myCornerPen, 0, 29)
         gx.DrawString(text, myLargeFont, myBackGroundPen, 1, 30)
+        gx.Dispose()
         objSprite.X = 70
         objSprite.Y = 180
         objSprite.Name = "mnuMainAbout"
@@ -444,6 +448,11 @@ Public Class Form1
         GameMenu.AddSprite(objSprite)
 
         gx.Dispose()
+        mySmallFont.Dispose()
+        myLargeFont.Dispose()
+        myBlackPen.Dispose()
+        myBackGroundPen.Dispose()
+        myCornerPen.Dispose()
         objSprite = Nothing
         newLabel = Nothing
         ' MenuCurrentItem may still point at an earlier item, whose frame is reset before item 1
@@ -1283,10 +1292,10 @@ Public Class Form1
             chkMusic.Checked = True
             RegistryKey.SetValue("EffectVolume", "32")
             mint_EffectVolume = 32
-            SliderSfx.Value = 8
+            SliderSfx.Value = mint_EffectVolume
             RegistryKey.SetValue("MusicVolume", "32")
             mint_MusicVolume = 32
-            SliderMusic.Value = 8
+            SliderMusic.Value = mint_MusicVolume
             RegistryKey.SetValue("HighScore", "0")
             mlng_HighScore = 0
             RegistryKey.SetValue("HighLevel", "1")
@@ -1315,11 +1324,12 @@ Public Class Form1
 
     ''' <summary>
     ''' Only called when a setting changed on leaving the options screen. The volume saved is the
-    ''' engine's current level, which the slider has already set.
+    ''' effects slider's, which the caller has just stored; the engine's level may still be the
+    ''' music slider's, since that slider beeps at its own level.
     ''' </summary>
     Private Sub Write_EffectSettings()
         RegistryKey.SetValue("SoundEffects", CStr(mbol_SoundEffects))
-        RegistryKey.SetValue("EffectVolume", CStr(Sound.VolumeSFX))
+        RegistryKey.SetValue("EffectVolume", CStr(mint_EffectVolume))
     End Sub
 
     Private Sub Write_MusicSettings()

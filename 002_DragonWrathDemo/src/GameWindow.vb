@@ -625,12 +625,12 @@ Public Class GameWindow
         Dim rectScreen As New Rectangle(0, 0, m_iBoundsWidth, m_iBoundsHeight)
 
         '== Create rectangle that represents current sprite space
-        Dim rectSprite As New Rectangle(sprSprite.X, sprSprite.Y, sprSprite.X + sprSprite.Width, sprSprite.Y + sprSprite.Height)
+        Dim rectSprite As New Rectangle(sprSprite.X, sprSprite.Y, sprSprite.Width, sprSprite.Height)
 
         '== Use rectangles to detect if they intersect
         Dim rectIntersection As Rectangle = Rectangle.Intersect(rectScreen, rectSprite)
 
-        SpriteOnScreen = (rectIntersection.IsEmpty = False)
+        SpriteOnScreen = (rectIntersection.Width > 0 And rectIntersection.Height > 0)
 
     End Function
     ''' <summary>
@@ -639,6 +639,7 @@ Public Class GameWindow
     ''' match the embedded names exactly.
     ''' </summary>
     Public Sub Read_map(ByVal Map As Short) 'Sets the variables that will be displayed
+        Dim OldMap As Image = TileMap
         Select Case (Map)
             Case 1
                 TileMap = New Bitmap(System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("Dragon_Wrath_Demo.Level1.jpg"))
@@ -652,6 +653,7 @@ Public Class GameWindow
                 TileMap = New Bitmap(System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("Dragon_Wrath_Demo.level5.jpg"))
 
         End Select
+        If OldMap IsNot Nothing AndAlso OldMap IsNot TileMap Then OldMap.Dispose()
 
         DrawFirstScreen()
     End Sub
@@ -679,7 +681,7 @@ Public Class GameWindow
 
             CurY = CurY - framespeed 'moves up framespeed pixels
             If CurY < 0 Then
-                CurY = TileMap.Height - CurY 'Gone negative, so reset to bottom, plus 'whatever amount less than zero needed to continue off the bottom
+                CurY = TileMap.Height + CurY 'Gone negative, so reset to bottom, less the amount it went below zero, to continue from the bottom
 
                 CurlevelLoop += 1
                 ' CurlevelLoop is set back to 0 in the same block, so every wrap of CurY raises
@@ -691,6 +693,8 @@ Public Class GameWindow
 
                     ' This draws straight to the front buffer, so the next frame's blit covers it.
                     m_gFrontBuffer.DrawString("Level Complete!!!", LevelComplete, brush, 12, 76)
+                    LevelComplete.Dispose()
+                    brush.Dispose()
                     RaiseEvent EndLevel()
                 End If
             End If

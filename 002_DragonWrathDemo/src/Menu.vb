@@ -210,7 +210,7 @@ Public Class Menu
         'get the bounds of the sprite
         Dim rSprite As New Rectangle(sprSprite.X, sprSprite.Y, sprSprite.Width, sprSprite.Height)
         Dim rIntersection As Rectangle = Rectangle.Intersect(rClient, rSprite)
-        If rIntersection.IsEmpty Then Return False
+        If rIntersection.Width = 0 Or rIntersection.Height = 0 Then Return False
         Return True
     End Function
 

@@ -15,6 +15,10 @@ Public Class Sound
     Const SND_LOOP As Integer = &H8         ' loop the sound until next sndPlaySound 
     Const SND_NOSTOP As Integer = &H10      ' don't stop any currently playing sound 
 
+    ' The asynchronous playback reads the WAV bytes after Play returns, so they stay pinned until
+    ' a later call has stopped their sound.
+    Private Shared m_hPlaying, m_hStopped As System.Runtime.InteropServices.GCHandle
+
 
     ''' <summary>
     ''' Declared without a return type, so it returns Object holding the API's integer result.
@@ -33,6 +37,9 @@ Public Class Sound
     ''' </summary>
     Public Shared Function Play(ByRef btBytes As [Byte]()) As Object
         Dim ptrCTorso As System.IntPtr
+        If m_hStopped.IsAllocated Then m_hStopped.Free()
+        m_hStopped = m_hPlaying
+        m_hPlaying = System.Runtime.InteropServices.GCHandle.Alloc(btBytes, System.Runtime.InteropServices.GCHandleType.Pinned)
         If Environment.OSVersion.Platform = PlatformID.WinCE Then
 
             ' No module handle is passed, since the sound is not a resource.

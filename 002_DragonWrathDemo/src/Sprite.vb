@@ -435,6 +435,7 @@ Public Class Sprite
 
         '  Load the bitmap into the sprite.
         Load(b, iOffSetX, iOffSetY, iFrameCount, iFrameWidth, iFrameHeight, iFramesPerRow)
+        b.Dispose()
 
     End Sub
 
@@ -452,6 +453,7 @@ Public Class Sprite
             Throw (New Exception("Sprite.Load: Invalid frame size."))
         End If
 
+        m_iTotalFrames = 0
         For I As Integer = 0 To iFrameCount - 1
             m_bmFrames(I) = New Bitmap(iFrameWidth, iFrameHeight)
             m_iTotalFrames = m_iTotalFrames + 1

@@ -28,6 +28,11 @@ Public Class SpriteRules
             End Using
             Assert.Equal(cells(frame).ToArgb(), canvas.GetPixel(8, 4).ToArgb())
         Next
+
+        spr.Load(sheet, 0, 0, 2, 16, 8, 4)      ' a new sheet of two frames replaces the five
+        spr.CurrentFrame = 1
+        spr.NextFrame()
+        Assert.Equal(0, CInt(spr.CurrentFrame))
     End Sub
 
     <Fact>
@@ -147,16 +152,23 @@ Public Class EnemyRules
     <Fact>
     Public Sub AnEnemyLeavesAfterItsTimeAndIsDeletedBelowTheScreen()
         Dim e As Enemy = Arriving(Enemy.enumMovement.Circles)
+        Dim lasting As Enemy = Arriving(Enemy.enumMovement.Circles)
+        lasting.SecsToLive = 0                              ' no time limit
         e.SecsToLive = 1
         e.CanFire = True
         e.Y = 100
+        lasting.Y = 100
         e.MoveEnemy()
+        lasting.MoveEnemy()
+        Assert.InRange(CInt(e.SecsToLive), 0, 1)            ' the second left, not the deadline
         e.MoveEnemy()
         Assert.NotEqual(270, e.Direction)
         Thread.Sleep(1100)
         e.MoveEnemy()
+        lasting.MoveEnemy()
         Assert.Equal({270, 15}, {e.Direction, e.Velocity})
         Assert.False(e.CanFire)
+        Assert.NotEqual(15, lasting.Velocity)
         Assert.False(e.MarkedForDelete)
         e.Y = 281
         e.MoveEnemy()

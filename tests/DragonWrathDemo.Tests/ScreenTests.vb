@@ -34,6 +34,16 @@ Public Class ScreenTests
                       Assert.Equal({"True", "true", "30", "20", "0", "1"}, SettingNames.Select(AddressOf StoredSetting))
                       Assert.Equal(30, Engine(frm).VolumeSFX)
                       Assert.Equal(20, Engine(frm).VolumeMod)
+
+                      Yield Press("Down")                                  ' the music slider beeps at its own level
+                      Yield Press("Down")
+                      Yield Press("1")
+                      Yield Function() MenuState(frm) = "Exit mnuOptionsCancel"
+                      sfx.Value = 40
+                      Member(Of TrackBar)(frm, "SliderMusic").Value = 12
+                      Yield Tap(GameMenu(frm), MenuSprite(frm, 1))
+                      Yield Function() MenuState(frm) = Highlighted("mnuMainNew")
+                      Assert.Equal({"True", "True", "40", "12", "0", "1"}, SettingNames.Select(AddressOf StoredSetting))
                   End Function)
     End Sub
 
