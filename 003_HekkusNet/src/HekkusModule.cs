@@ -21,12 +21,13 @@ namespace HekkusNet
 		}
 
 		/// <summary>
-		/// Calling this twice destroys the same native handle twice, because the field keeps its
-		/// value.
+		/// Clears the handle, so a second call destroys nothing.
 		/// </summary>
 		public void Dispose()
 		{
-			Hekkus.Module_Destroy(unmanagedObject);
+			if (unmanagedObject != IntPtr.Zero)
+				Hekkus.Module_Destroy(unmanagedObject);
+			unmanagedObject = IntPtr.Zero;
 		}
 
 		public int Volume

@@ -21,7 +21,9 @@ namespace HekkusNet
 
 		public void Dispose()
 		{
-			Hekkus.Sound_Destroy(unmanagedObject);
+			if (unmanagedObject != IntPtr.Zero)
+				Hekkus.Sound_Destroy(unmanagedObject);
+			unmanagedObject = IntPtr.Zero;
 		}
 
 		/// <summary>

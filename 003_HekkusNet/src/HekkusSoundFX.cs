@@ -3,8 +3,7 @@ using System;
 namespace HekkusNet
 {
 	/// <summary>
-	/// Owns one native effect handle; same Dispose rules as HekkusModule, with no finalizer and no
-	/// guard against double disposal.
+	/// Owns one native effect handle; same Dispose rules as HekkusModule, with no finalizer.
 	/// </summary>
 	public class HekkusSoundFX : IDisposable
 	{
@@ -21,7 +20,9 @@ namespace HekkusNet
 
 		public void Dispose()
 		{
-			Hekkus.SoundFX_Destroy(unmanagedObject);
+			if (unmanagedObject != IntPtr.Zero)
+				Hekkus.SoundFX_Destroy(unmanagedObject);
+			unmanagedObject = IntPtr.Zero;
 		}
 
 		public int Volume

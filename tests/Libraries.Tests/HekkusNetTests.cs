@@ -1,3 +1,4 @@
+using System;
 using System.Threading;
 using HekkusNet;
 using Xunit;
@@ -43,6 +44,10 @@ public class HekkusNetTests
         Assert.Equal(0, sound.GetPlayingChannelMod() + sound.GetPlayingChannelSfx());
         sound.Close();
         effect.Dispose();
+        module.Dispose();
+        sound.Dispose();
+        Assert.Equal(new[] { IntPtr.Zero, IntPtr.Zero, IntPtr.Zero }, new[] { effect.HekkusObject, module.HekkusObject, sound.HekkusObject });
+        effect.Dispose();                                   // a second Dispose destroys nothing
         module.Dispose();
         sound.Dispose();
     }
