@@ -173,19 +173,21 @@ public partial class ButtonHarness
     private void OnB_Press(Int32 i, Int32 v)
     {
         // The delegate stays null until something subscribes, so raising with no subscribers does
-        // nothing.
-        if (m_b_press != null)
+        // nothing. It is read once, as another thread may remove the last handler meanwhile.
+        ButtonPressEventHandler press = m_b_press;
+        if (press != null)
         {
             // Handlers run synchronously on the thread running ActivateButtonHarness, so a slow
             // handler delays the next poll.
-            m_b_press(i, v);
+            press(i, v);
         }
     }
     private void OnB_Release(Int32 i, Int32 v)
     {
-        if (m_b_release != null)
+        ButtonReleaseEventHandler release = m_b_release;
+        if (release != null)
         {
-            m_b_release(i, v);
+            release(i, v);
         }
     }
 
