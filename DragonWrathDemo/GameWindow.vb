@@ -92,7 +92,7 @@ Public Class GameWindow
     Public Event MapTick(ByVal EnemyCount As Int16, ByVal MapPosition As Int16) 'Called when the Map is ticked
     Public Event DragonFire(ByVal sprProjectile As Projectile, ByVal x As Int16, ByVal y As Int16) 'After checks Fire Dragon projector
     Public Event EnemyFire(ByVal Enemy As Enemy) 'After checks Fire the Emeny projector
-    Public Event PlayerEnemyHit(ByVal sprProjectile As Enemy) 'Called when the player has hit an enemy
+    Public Event PlayerEnemyHit(ByVal sprEnemy As Enemy) 'Called when the player has hit an enemy
     Public Event EnemyHit(ByVal sprProjectile As Projectile, ByVal sprEnemy As Enemy) 'When the enemy whose is sprEnemy has been hit by sprProjectile
     Public Event PlayerHit(ByVal sprProjectile As Projectile)  ' The player was hit by sprEnemy projectile
 
@@ -191,23 +191,23 @@ Public Class GameWindow
     '
     Public Sub DrawFlipBackBuffer()
         Dim lCurrentTime As Long                                    ' current sys tick count
-        Dim ix As Short                                             ' Sprite counter
-        Dim ny As Short
-        Dim nz As Short                 ' Sprite counter
-        Dim mysprite As Enemy
-        Dim mysprite2 As Projectile
-        Dim mysprite3 As Sprite
-        Dim Enumer As IEnumerator
-        Dim Enumer2 As IEnumerator
-        Dim Enumer3 As IEnumerator
+        Dim nSprites As Short                                       ' Sprite counts
+        Dim nEnemies As Short
+        Dim nProjectiles As Short
+        Dim sprEnemy As Enemy
+        Dim sprProjectile As Projectile
+        Dim sprSprite As Sprite
+        Dim enumSprites As IEnumerator
+        Dim enumProjectiles As IEnumerator
+        Dim enumEnemies As IEnumerator
         lCurrentTime = Environment.TickCount                       ' Retrieve the current tickcount
 
         ' These counts are taken before the marked sprites are deleted. They only decide whether
         ' each list is walked. Each enumerator is created inside the same count check that later
         ' guards its Reset calls, so those checks must stay identical.
-        nz = m_sprProjectiles.Count()
-        ny = m_sprEnemys.Count()
-        ix = m_sprSprites.Count()
+        nProjectiles = m_sprProjectiles.Count()
+        nEnemies = m_sprEnemys.Count()
+        nSprites = m_sprSprites.Count()
         m_lTimeLastFlipBackBuffer = lCurrentTime                    ' Record the time we blitted
         'Check if dragon is dead
         If Dragon.IsActive = False Then
@@ -247,115 +247,115 @@ Public Class GameWindow
 
         End If
         ' Redraw the enemy backgrounds and let the enemies fire
-        If ny > 0 Then
-            Enumer3 = m_sprEnemys.GetEnumerator()
-            While Enumer3.MoveNext()
-                mysprite = CType(Enumer3.Current, Enemy)
-                m_gBackGround.DrawImage(m_bmDoubleBuffer, mysprite.Rectangle, mysprite.Rectangle, _
+        If nEnemies > 0 Then
+            enumEnemies = m_sprEnemys.GetEnumerator()
+            While enumEnemies.MoveNext()
+                sprEnemy = CType(enumEnemies.Current, Enemy)
+                m_gBackGround.DrawImage(m_bmDoubleBuffer, sprEnemy.Rectangle, sprEnemy.Rectangle, _
                 GraphicsUnit.Pixel)
-                If mysprite.CanFire = True Then 'Checks that the enemy is able to fire
+                If sprEnemy.CanFire = True Then 'Checks that the enemy is able to fire
                     ' Resetting the counter before raising the event gives one EnemyFire per
                     ' interval, even if the handler runs for a long time.
-                    If mysprite.m_intcurFiringInterval >= mysprite.m_intFiringInterval Then
-                        mysprite.m_intcurFiringInterval = 0
-                        RaiseEvent EnemyFire(mysprite)
+                    If sprEnemy.m_intcurFiringInterval >= sprEnemy.m_intFiringInterval Then
+                        sprEnemy.m_intcurFiringInterval = 0
+                        RaiseEvent EnemyFire(sprEnemy)
                     End If
                 End If
             End While
         End If
 
-        If nz > 0 Then
-            Enumer2 = m_sprProjectiles.GetEnumerator()
-            While Enumer2.MoveNext()
-                mysprite2 = CType(Enumer2.Current, Projectile)
-                m_gBackGround.DrawImage(m_bmDoubleBuffer, mysprite2.Rectangle, mysprite2.Rectangle, _
+        If nProjectiles > 0 Then
+            enumProjectiles = m_sprProjectiles.GetEnumerator()
+            While enumProjectiles.MoveNext()
+                sprProjectile = CType(enumProjectiles.Current, Projectile)
+                m_gBackGround.DrawImage(m_bmDoubleBuffer, sprProjectile.Rectangle, sprProjectile.Rectangle, _
                 GraphicsUnit.Pixel)
             End While
             If Dragon.IsActive = True Then 'Checks if the dragon has not been killed
-                ' Reset throws if the projectile list changed after Enumer2 was created. The only
-                ' such changes here would come from an event handler.
-                Enumer2.Reset()
-                While Enumer2.MoveNext()
-                    mysprite2 = CType(Enumer2.Current, Projectile)
+                ' Reset throws if the projectile list changed after enumProjectiles was created. The
+                ' only such changes here would come from an event handler.
+                enumProjectiles.Reset()
+                While enumProjectiles.MoveNext()
+                    sprProjectile = CType(enumProjectiles.Current, Projectile)
                     ' Check for hits on active sprites only
-                    If mysprite2.IsActive Then
+                    If sprProjectile.IsActive Then
                         ' Don't check fir hit if projectile is over top of player
-                        If mysprite2.Y > 0 Then
+                        If sprProjectile.Y > 0 Then
                             ' Projectiles at or above the top edge (Y <= 0) are never tested for
                             ' hits. Projectile_inBounds still runs for them.
-                            Select Case mysprite2.Owner
+                            Select Case sprProjectile.Owner
                                 '== Player Projectile = Check for enemy hits
                                 Case Projectile.enumOwner.Player
                                     ' Only the first active enemy found is reported. One
                                     ' projectile never raises EnemyHit twice in a frame.
-                                    CheckEnemyHit(mysprite2)
+                                    CheckEnemyHit(sprProjectile)
 
                                     '== Enemy Projectile = Check for player hits
                                 Case Projectile.enumOwner.Enemy
-                                    CheckPlayerProjectileHit(mysprite2)
+                                    CheckPlayerProjectileHit(sprProjectile)
 
                                 Case Else
                             End Select
                         End If
-                        mysprite2.Projectile_inBounds()
+                        sprProjectile.Projectile_inBounds()
                     End If
                 End While
             End If
         End If
 
         ' Check if the player ran into an enemy
-        If Dragon.IsActive = True And ny > 0 Then
-            ' Enumer3 was created in the enemy pass above, under the same check, so it is never
-            ' Nothing here.
-            Enumer3.Reset()
-            While Enumer3.MoveNext()
-                mysprite = CType(Enumer3.Current, Enemy)
+        If Dragon.IsActive = True And nEnemies > 0 Then
+            ' enumEnemies was created in the enemy pass above, under the same check, so it is
+            ' never Nothing here.
+            enumEnemies.Reset()
+            While enumEnemies.MoveNext()
+                sprEnemy = CType(enumEnemies.Current, Enemy)
 
                 ' Check if the player hit the enemy
-                If mysprite.IsActive Then
-                    If mysprite.Y > 0 Then
-                        CheckPlayerEnemyHit(mysprite)
+                If sprEnemy.IsActive Then
+                    If sprEnemy.Y > 0 Then
+                        CheckPlayerEnemyHit(sprEnemy)
                     End If
                 End If
             End While
         End If
-        If ix > 0 Then
-            Enumer = m_sprSprites.GetEnumerator()
-            While Enumer.MoveNext()
-                mysprite3 = CType(Enumer.Current, Sprite)
-                m_gBackGround.DrawImage(m_bmDoubleBuffer, mysprite3.Rectangle, mysprite3.Rectangle, _
+        If nSprites > 0 Then
+            enumSprites = m_sprSprites.GetEnumerator()
+            While enumSprites.MoveNext()
+                sprSprite = CType(enumSprites.Current, Sprite)
+                m_gBackGround.DrawImage(m_bmDoubleBuffer, sprSprite.Rectangle, sprSprite.Rectangle, _
                 GraphicsUnit.Pixel)
             End While
         End If
         ' Display the Image projectile sprites
-        If nz > 0 Then
-            Enumer2.Reset()
-            While Enumer2.MoveNext()
-                mysprite2 = CType(Enumer2.Current, Projectile)
+        If nProjectiles > 0 Then
+            enumProjectiles.Reset()
+            While enumProjectiles.MoveNext()
+                sprProjectile = CType(enumProjectiles.Current, Projectile)
                 ' Each sprite is drawn at its current frame before Animate advances it. MoveEnemy
                 ' likewise takes effect on the next frame.
-                mysprite2.Display(m_gDoubleBuffer)
-                mysprite2.Animate()
+                sprProjectile.Display(m_gDoubleBuffer)
+                sprProjectile.Animate()
             End While
         End If
 
-        If ix > 0 Then
-            Enumer.Reset()
-            While Enumer.MoveNext()
-                mysprite3 = CType(Enumer.Current, Sprite)
-                mysprite3.Display(m_gDoubleBuffer)
-                mysprite3.Animate()
+        If nSprites > 0 Then
+            enumSprites.Reset()
+            While enumSprites.MoveNext()
+                sprSprite = CType(enumSprites.Current, Sprite)
+                sprSprite.Display(m_gDoubleBuffer)
+                sprSprite.Animate()
             End While
         End If
 
         ' Display the Image enemy sprites
-        If ny > 0 Then
-            Enumer3.Reset()
-            While Enumer3.MoveNext()
-                mysprite = CType(Enumer3.Current, Enemy)
-                mysprite.Display(m_gDoubleBuffer)
-                mysprite.MoveEnemy()
-                mysprite.Animate()
+        If nEnemies > 0 Then
+            enumEnemies.Reset()
+            While enumEnemies.MoveNext()
+                sprEnemy = CType(enumEnemies.Current, Enemy)
+                sprEnemy.Display(m_gDoubleBuffer)
+                sprEnemy.MoveEnemy()
+                sprEnemy.Animate()
             End While
 
         End If
@@ -388,28 +388,28 @@ Public Class GameWindow
             Dragon.EraseSprite(m_gDoubleBuffer, m_bmBackground)
         End If
         ' Remove the Image projectile sprites
-        If nz > 0 Then
-            Enumer2.Reset()
-            While Enumer2.MoveNext()
-                mysprite2 = CType(Enumer2.Current, Projectile)
-                mysprite2.EraseSprite(m_gDoubleBuffer, m_bmBackground)
+        If nProjectiles > 0 Then
+            enumProjectiles.Reset()
+            While enumProjectiles.MoveNext()
+                sprProjectile = CType(enumProjectiles.Current, Projectile)
+                sprProjectile.EraseSprite(m_gDoubleBuffer, m_bmBackground)
             End While
         End If
         ' Remove the Image sprites
-        If ix > 0 Then
-            Enumer.Reset()
-            While Enumer.MoveNext()
-                mysprite3 = CType(Enumer.Current, Sprite)
-                mysprite3.EraseSprite(m_gDoubleBuffer, m_bmBackground)
+        If nSprites > 0 Then
+            enumSprites.Reset()
+            While enumSprites.MoveNext()
+                sprSprite = CType(enumSprites.Current, Sprite)
+                sprSprite.EraseSprite(m_gDoubleBuffer, m_bmBackground)
             End While
         End If
 
         ' Remove the Image enemy sprites
-        If ny > 0 Then
-            Enumer3.Reset()
-            While Enumer3.MoveNext()
-                mysprite = CType(Enumer3.Current, Enemy)
-                mysprite.EraseSprite(m_gDoubleBuffer, m_bmBackground)
+        If nEnemies > 0 Then
+            enumEnemies.Reset()
+            While enumEnemies.MoveNext()
+                sprEnemy = CType(enumEnemies.Current, Enemy)
+                sprEnemy.EraseSprite(m_gDoubleBuffer, m_bmBackground)
             End While
 
         End If
@@ -422,7 +422,7 @@ Public Class GameWindow
                 CurLevelPos += 20
                 ' CurLevelPos is narrowed to Int16 for the event, so it must stay at or below
                 ' 32767. The enemy count is the one taken before this frame's deletions.
-                RaiseEvent MapTick(ny, CurLevelPos)
+                RaiseEvent MapTick(nEnemies, CurLevelPos)
             End If
 
         End If
@@ -556,11 +556,11 @@ Public Class GameWindow
     '
     Private Sub CheckEnemyHit(ByVal sprProjectile As Projectile)
         Dim rectIntersection As Rectangle
-        Dim Enumer4 As IEnumerator = m_sprEnemys.GetEnumerator()
+        Dim enumEnemies As IEnumerator = m_sprEnemys.GetEnumerator()
 
         Dim rectProjectile As Rectangle = sprProjectile.Collision_Rectangle
-        While Enumer4.MoveNext()
-            Dim sprEnemy As Enemy = CType(Enumer4.Current, Enemy)
+        While enumEnemies.MoveNext()
+            Dim sprEnemy As Enemy = CType(enumEnemies.Current, Enemy)
 
             ' Check for hit on active Enemyies only
             If sprEnemy.IsActive Then
@@ -745,13 +745,13 @@ Public Class GameWindow
         If (lTimeCurrent - m_iLastFireTime) < 600 Then Exit Sub
 
         '== Fire the fireball
-        Dim sprBubs As New Projectile
+        Dim sprProjectile As New Projectile
         m_iLastFireTime = lTimeCurrent                 ' reset last fire time
         Dim x, y As Short
         ' The shot starts 32 pixels right of and 16 pixels above the dragon's X and Y.
         x = Dragon.X + FireBallXOffset
         y = Dragon.Y - FireBallYOffset
-        RaiseEvent DragonFire(sprBubs, x, y) 'Raises the Event of Player fire
+        RaiseEvent DragonFire(sprProjectile, x, y) 'Raises the Event of Player fire
 
     End Sub
 
