@@ -32,7 +32,7 @@ Public Class Form1
     ''' Per-type enemy settings copied onto each Enemy by Add_Enemy. The frame fields feed
     ''' Enemy.Load, and the ColRect fields place the collision box inside a frame.
     ''' </summary>
-    Private Structure EnemyPropserties
+    Private Structure EnemyProperties
         Dim EnemyImage As Bitmap
         Dim StartX As Int16
         Dim StartY As Int16
@@ -82,7 +82,7 @@ Public Class Form1
     Private sndEnemyhit As HekkusSoundFX
     Private sndDragonHit As HekkusSoundFX
     Private sndBeep As HekkusSoundFX
-    Private LevelEnemys() As EnemyPropserties
+    Private LevelEnemys() As EnemyProperties
 
     ''' <summary>
     ''' Compared against the iEnum passed by B's press and release events.
@@ -625,7 +625,7 @@ Public Class Form1
                 mintCurLevel = 1
                 PlayerCount = 3    'Reset lives remaining
                 'Start the game loop
-                Sound.VolumeSFX = CInt(mint_EffectVolume)
+                Sound.VolumeSFX = mint_EffectVolume
                 LoadLevel(1)
                 GameMenu.RemoveAllSprites()
                 GameMenu.TimerStopTimer()
@@ -782,40 +782,40 @@ Public Class Form1
     ''' together give "UpRight".
     ''' </summary>
     Private Function Check_Direction() As String
-        Dim sngdirection As String = "None"
+        Dim strNewDirection As String = "None"
         If btnUp Then
-            sngdirection = "Up"
+            strNewDirection = "Up"
         End If
 
         If btnDown Then
-            sngdirection = "Down"
+            strNewDirection = "Down"
         End If
 
         If btnLeft Then
-            sngdirection = "Left"
+            strNewDirection = "Left"
         End If
 
         If btnRight Then
-            sngdirection = "Right"
+            strNewDirection = "Right"
         End If
 
         If btnUp And btnLeft Then
-            sngdirection = "UpLeft"
+            strNewDirection = "UpLeft"
         End If
 
         If btnUp And btnRight Then
-            sngdirection = "UpRight"
+            strNewDirection = "UpRight"
         End If
 
         If btnDown And btnLeft Then
-            sngdirection = "DownLeft"
+            strNewDirection = "DownLeft"
         End If
 
         If btnDown And btnRight Then
-            sngdirection = "DownRight"
+            strNewDirection = "DownRight"
         End If
 
-        Return sngdirection
+        Return strNewDirection
     End Function
 
 
@@ -1253,7 +1253,7 @@ Public Class Form1
     ''' </summary>
     Private Sub SliderSfx_ValueChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SliderSfx.ValueChanged
         Try
-            Sound.SetVolumeSFX(CInt(SliderSfx.Value))
+            Sound.SetVolumeSFX(SliderSfx.Value)
             Sound.PlaySfx(sndBeep)
         Catch
         End Try
@@ -1265,8 +1265,8 @@ Public Class Form1
     ''' </summary>
     Private Sub SliderMusic_ValueChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SliderMusic.ValueChanged
         Try
-            Sound.SetVolumeMod(CInt(SliderMusic.Value))
-            Sound.SetVolumeSFX(CInt(SliderMusic.Value))
+            Sound.SetVolumeMod(SliderMusic.Value)
+            Sound.SetVolumeSFX(SliderMusic.Value)
             Sound.PlaySfx(sndBeep)
         Catch
         End Try
