@@ -54,7 +54,7 @@ Public Class Menu
     Public Sub TimerStartTimer(ByVal lMilliseconds As Integer)
 
         '   Simply set the timer.
-        m_tmTimer.Interval = CType(lMilliseconds, Integer)
+        m_tmTimer.Interval = lMilliseconds
         m_tmTimer.Enabled = True
 
     End Sub

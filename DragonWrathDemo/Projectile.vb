@@ -26,9 +26,9 @@ Public Class Projectile
 
 
         Select Case m_intOwner
-            ' 0 is enumOwner.Player. Player shots are only removed after rising two frame heights
-            ' above the top, and no side edge is checked.
-            Case 0
+            ' Player shots are only removed after rising two frame heights above the top, and no
+            ' side edge is checked.
+            Case enumOwner.Player
                 'player position from top
                 If m_YLoc < -(m_iFrameHeight * 2) Then
                     m_bMarkedForDelete = True

@@ -36,20 +36,16 @@ Public Class Sound
     ''' SND_MEMORY means the array must hold a complete WAV file image, not a file name.
     ''' </summary>
     Public Shared Function Play(ByRef btBytes As [Byte]()) As Object
-        Dim ptrCTorso As System.IntPtr
         If m_hStopped.IsAllocated Then m_hStopped.Free()
         m_hStopped = m_hPlaying
         m_hPlaying = System.Runtime.InteropServices.GCHandle.Alloc(btBytes, System.Runtime.InteropServices.GCHandleType.Pinned)
         If Environment.OSVersion.Platform = PlatformID.WinCE Then
 
             ' No module handle is passed, since the sound is not a resource.
-            ptrCTorso = IntPtr.Zero
-
-            Return PlaySoundBytesCE(btBytes, ptrCTorso, SND_MEMORY Or SND_ASYNC)
+            Return PlaySoundBytesCE(btBytes, IntPtr.Zero, SND_MEMORY Or SND_ASYNC)
 
         Else
-            ptrCTorso = IntPtr.Zero
-            Return PlaySoundBytesNT(btBytes, ptrCTorso, SND_MEMORY Or SND_ASYNC)
+            Return PlaySoundBytesNT(btBytes, IntPtr.Zero, SND_MEMORY Or SND_ASYNC)
 
         End If
     End Function
