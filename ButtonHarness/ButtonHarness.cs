@@ -50,10 +50,10 @@ public partial class ButtonHarness
     protected const uint MOD_KEYUP = 0x1000;
 
     /// <summary>
-    /// 011 is decimal eleven in C#, so this holds eleven codes at indices 0 to 10. The order must
-    /// match the labels set in ActivateButtonHarness and the loop bound in RegisterHotKeys.
+    /// Eleven codes at indices 0 to 10. The order must match the labels set in
+    /// ActivateButtonHarness and the loop bound in RegisterHotKeys.
     /// </summary>
-    private int[] HardwareKeys = new int[011] { 0x00C1, 0x00C2, 0x00C3, 0x00C4, 0x00C5, 0x26, 0x28, 0x25, 0x27, 0x86, 0x0D };
+    private int[] HardwareKeys = new int[11] { 0x00C1, 0x00C2, 0x00C3, 0x00C4, 0x00C5, 0x26, 0x28, 0x25, 0x27, 0x86, 0x0D };
 
    
     #endregion
@@ -259,7 +259,7 @@ partial class ButtonHarness
     /// </summary>
     public void ActivateButtonHarness()
     {
-        KeyData[] m_keys = new KeyData[011];
+        KeyData[] m_keys = new KeyData[11];
  
         // The byte cast keeps every m_keyVal within 0 to 255, so it always indexes inside the
         // 256-entry m_keyStates.

@@ -9,7 +9,7 @@ namespace HekkusNet
 	/// </summary>
 	public class Hekkus
 	{
-		// <editor-fold defaultstate="collapsed" desc="HekkusSound Native functions">
+		#region HekkusSound Native functions
 		[DllImport("HekkusSS.dll")] public static extern IntPtr Sound_Create(IntPtr hInst);
 		/// <summary>
 		/// Destroy must be the last call on a handle: nothing here clears the managed copy, so any
@@ -58,8 +58,8 @@ namespace HekkusNet
 		[DllImport("HekkusSS.dll")] public static extern uint Sound_GetVolumeMod(IntPtr pSound);
 
 
-		// </editor-fold>
-		// <editor-fold defaultstate="collapsed" desc="HekkusModule Native functions">
+		#endregion
+		#region HekkusModule Native functions
 		[DllImport("HekkusSS.dll")] public static extern IntPtr Module_Create(IntPtr hInst);
 		[DllImport("HekkusSS.dll")] public static extern uint Module_Destroy(IntPtr pModule);
 		[DllImport("HekkusSS.dll")] public static extern void Module_SetVolume(IntPtr pModule, uint v);
@@ -72,8 +72,8 @@ namespace HekkusNet
 		/// </summary>
 		[DllImport("HekkusSS.dll")] public static extern bool Module_LoadFile(IntPtr pModule, string modname);
 
-		// </editor-fold>
-		// <editor-fold defaultstate="collapsed" desc="HekkusSoundFX Natives functions">
+		#endregion
+		#region HekkusSoundFX Native functions
 		[DllImport("HekkusSS.dll")] public static extern IntPtr SoundFX_Create(IntPtr hInst);
 		[DllImport("HekkusSS.dll")] public static extern uint SoundFX_Destroy(IntPtr pSoundFX);
 		[DllImport("HekkusSS.dll")] public static extern void SoundFX_SetVolume(IntPtr pSoundFX, uint v);
@@ -82,7 +82,7 @@ namespace HekkusNet
 		[DllImport("HekkusSS.dll")] public static extern bool SoundFX_GetLoop(IntPtr pSoundFX);
 		[DllImport("HekkusSS.dll")] public static extern bool SoundFX_LoadFile(IntPtr pSoundFX, string soundFxName);
 
-		// </editor-fold>
+		#endregion
 
 		#region Accessory Methods 
 		[DllImport("coredll.dll")]
